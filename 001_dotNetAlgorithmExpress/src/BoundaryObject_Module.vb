@@ -165,8 +165,8 @@ Module BoundaryObject_Module
     End Function
 
     ''' <summary>
-    ''' Returns the PromptPointResult when the user cancels or presses Enter, otherwise the boundary
-    ''' entity it appended. HatchBoundExts is assigned only when a boundary is found.
+    ''' Returns the PromptPointResult when the user cancels or presses Enter, otherwise the ObjectId
+    ''' of the boundary it appended. HatchBoundExts is assigned only when a boundary is found.
     ''' </summary>
     Public Function BoundaryObject(RotationAng As Double, ByRef HatchBoundExts As Extents3d)
 
@@ -220,7 +220,7 @@ Module BoundaryObject_Module
                             If Not TypeOf ent Is Polyline Then
                                 ent = getBoundPolyline(ent)
                             End If
-                            acRes = acTrans.GetObject(acBlkTblRec.AppendEntity(ent), OpenMode.ForWrite)
+                            acRes = acBlkTblRec.AppendEntity(ent)
                             acTrans.AddNewlyCreatedDBObject(ent, True)
                             acTrans.TransactionManager.QueueForGraphicsFlush()
 

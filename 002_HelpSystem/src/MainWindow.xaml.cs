@@ -2,7 +2,6 @@ using System;
 using System.Collections.Generic;
 using System.Windows;
 using System.Windows.Controls;
-using ZwWpfControl;
 using System.Collections.ObjectModel;
 using System.Windows.Interop;
 using System.Windows.Media.Imaging;
@@ -18,9 +17,7 @@ using System.Runtime.InteropServices;//
 using System.Text;//
 using System.Threading;
 using System.Windows.Documents;
-using ZwHelpXML;
 using System.Drawing.Printing;
-using AcControlLib;
 
 namespace HelpSystem
 {
@@ -107,7 +104,6 @@ namespace HelpSystem
         /// </summary>
         private void InitWindow()
         {
-            this.OemProductSet();
             _viewModel = new ViewModel(this);
             this.DataContext = _viewModel;
             this.HelpIndexList.AddHandler(Control.MouseLeftButtonDownEvent, new MouseButtonEventHandler(OnIndexList_LeftClick), true);
@@ -132,6 +128,7 @@ namespace HelpSystem
             this.CopyRight.Text = HelpSystemResourceUtil.GetString("IDS_ZWCAD_COPTRIGHT");
             this.MenuItemAddToFavorite.Header = HelpSystemResourceUtil.GetString("IDS_ADD_FAVORITE");
             this.MenuItemDelete.Header = HelpSystemResourceUtil.GetString("IDS_DELETE");
+            this.OemProductSet();
         }
         /// <summary>
         /// 隐藏窗口的关闭和最大化

@@ -41,6 +41,12 @@ namespace HelpSystem
             this.DatabaseName = HelpOriginPath + DatabaseName;
             m_SearchResultMessage = null;
 
+            if (!File.Exists(DatabaseName))
+            {
+                getFilesFromXML();
+                CreateDatabase();
+                AllFileList.Clear();
+            }
             GetFileListFromDB();
 
             m_Nodes = getTrees(0, AllFileList);
@@ -1042,8 +1048,22 @@ namespace HelpSystem
                 myTable.Columns.Append(TitleLabel,
                     ADOX.DataTypeEnum.adVarWChar, 0);
 
-                myTable.Columns.Append("Body", ADOX.DataTypeEnum.adVarWChar, 2048);
-                myTable.Columns.Append("Html", ADOX.DataTypeEnum.adVarWChar, 2048);
+                ADOX.Column CategoryLabel = new ADOX.Column();
+                CategoryLabel.ParentCatalog = catlog;
+                CategoryLabel.Name = "Category";
+                CategoryLabel.Attributes = ADOX.ColumnAttributesEnum.adColNullable;
+                myTable.Columns.Append(CategoryLabel,
+                    ADOX.DataTypeEnum.adInteger, 0);
+
+                ADOX.Column SubTitleLabel = new ADOX.Column();
+                SubTitleLabel.ParentCatalog = catlog;
+                SubTitleLabel.Name = "SubTitle";
+                SubTitleLabel.Attributes = ADOX.ColumnAttributesEnum.adColNullable;
+                myTable.Columns.Append(SubTitleLabel,
+                    ADOX.DataTypeEnum.adVarWChar, 0);
+
+                myTable.Columns.Append("Body", ADOX.DataTypeEnum.adLongVarWChar, 0);
+                myTable.Columns.Append("Html", ADOX.DataTypeEnum.adLongVarWChar, 0);
                 myTable.Columns.Append("ParentID", ADOX.DataTypeEnum.adInteger, 9);
 
                 myTable.Columns.Append("IsFavorite", ADOX.DataTypeEnum.adBoolean, 0);
@@ -1096,6 +1116,8 @@ namespace HelpSystem
                         string strFilePath = nfileInfo.FilePath.Replace("file:///" + HelpOriginPath + "\\", "");
                         drow["FilePath"] = strFilePath;
                         drow["IsFavorite"] = false;
+                        drow["Category"] = (int)nfileInfo.Category;
+                        drow["SubTitle"] = (object)nfileInfo.Position ?? DBNull.Value;
 
                         WebClient client = new WebClient();
                         string strContent = client.DownloadString(nfileInfo.FilePath);
@@ -1598,6 +1620,7 @@ namespace HelpSystem
                             nOleDbDataReader["Title"].ToString() : nOleDbDataReader["FileName"].ToString();
                     oneItem.KeyName = nOleDbDataReader["KeyName"].ToString();
                     oneItem.ParentId = Convert.ToInt32(nOleDbDataReader["ParentID"].ToString());
+                    oneItem.id = Convert.ToInt32(nOleDbDataReader["ID"].ToString());
 
                     FavoriteList.Add(oneItem);
                 }

@@ -38,17 +38,11 @@ Public Class BlockPreviewHelper
             res = ptRes
             value = ptRes.Value
         ElseIf _step = 2 Then
-            Dim opts As New JigPromptDistanceOptions(_msg)
-            opts.UseBasePoint = True
-            opts.BasePoint = _curPt
-            Dim dRes As PromptDoubleResult = prompts.AcquireDistance(opts)
+            Dim dRes As PromptDoubleResult = prompts.AcquireDistance(New JigPromptDistanceOptions(_msg) With {.UseBasePoint = True, .BasePoint = _curPt})
             res = dRes
             value = dRes.Value
         Else
-            Dim opts As New JigPromptAngleOptions(_msg)
-            opts.UseBasePoint = True
-            opts.BasePoint = _curPt
-            Dim aRes As PromptDoubleResult = prompts.AcquireAngle(opts)
+            Dim aRes As PromptDoubleResult = prompts.AcquireAngle(New JigPromptAngleOptions(_msg) With {.UseBasePoint = True, .BasePoint = _curPt})
             res = aRes
             value = aRes.Value
         End If

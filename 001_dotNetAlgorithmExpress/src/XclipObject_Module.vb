@@ -16,32 +16,32 @@ Module XclipObject_Module
             Using tr As Transaction = db.TransactionManager.StartTransaction()
                 For Each objID As ObjectId In entIDs
                     Dim ent As Entity = tr.GetObject(objID, OpenMode.ForWrite)
+                    ' Images are clipped in pixels, references in their own coordinates.
+                    Dim toLocal As Matrix3d
+                    If tabFlag = "Image" Then
+                        toLocal = CType(ent, RasterImage).PixelToModelTransform.Inverse()
+                    Else
+                        toLocal = CType(ent, BlockReference).BlockTransform.Inverse()
+                    End If
                     Dim clipPts As New Point2dCollection
+                    For Each pt As Point3d In plEntPts
+                        Dim p As Point3d = pt.TransformBy(toLocal)
+                        clipPts.Add(New Point2d(p.X, p.Y))
+                    Next
                     If tabFlag = "Image" Then
                         Dim img As RasterImage = ent
-                        Dim toPixel As Matrix3d = img.PixelToModelTransform.Inverse()
-                        For Each pt As Point3d In plEntPts
-                            Dim p As Point3d = pt.TransformBy(toPixel)
-                            clipPts.Add(New Point2d(p.X, p.Y))
-                        Next
                         ' An image's clip polygon ends where it starts.
                         If clipPts(0) <> clipPts(clipPts.Count - 1) Then
                             clipPts.Add(clipPts(0))
                         End If
                         img.SetClipBoundary(ClipBoundaryType.Poly, clipPts)
                         img.IsClipped = True
-                    ElseIf tabFlag = "Block" Or tabFlag = "Xref" Then
-                        Dim blkRef As BlockReference = ent
-                        Dim toBlock As Matrix3d = blkRef.BlockTransform.Inverse()
-                        For Each pt As Point3d In plEntPts
-                            Dim p As Point3d = pt.TransformBy(toBlock)
-                            clipPts.Add(New Point2d(p.X, p.Y))
-                        Next
+                    Else
                         Dim spFilter As New SpatialFilter
                         spFilter.Definition = New SpatialFilterDefinition(clipPts, Vector3d.ZAxis, 0.0, 0.0, 0.0, True)
                         ' The copies come fresh from ArrayObject, so each gets a new filter dictionary.
-                        blkRef.CreateExtensionDictionary()
-                        Dim extDict As DBDictionary = tr.GetObject(blkRef.ExtensionDictionary, OpenMode.ForWrite)
+                        ent.CreateExtensionDictionary()
+                        Dim extDict As DBDictionary = tr.GetObject(ent.ExtensionDictionary, OpenMode.ForWrite)
                         Dim filterDict As New DBDictionary
                         extDict.SetAt("ACAD_FILTER", filterDict)
                         tr.AddNewlyCreatedDBObject(filterDict, True)

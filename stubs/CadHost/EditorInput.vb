@@ -299,7 +299,11 @@ Namespace ZwSoft.ZwCAD.EditorInput
         Private Function GetNumber(options As PromptDoubleOptions, unit As Double) As PromptDoubleResult
             Dim v As Object = Nothing
             Dim st As PromptStatus = Ask(options.Message, options.AllowNone OrElse options.UseDefaultValue,
-                Function(s) If(ParseNumber(s) Is Nothing OrElse (Not options.AllowZero AndAlso CDbl(ParseNumber(s)) = 0) OrElse (Not options.AllowNegative AndAlso CDbl(ParseNumber(s)) < 0), Nothing, ParseNumber(s)), v)
+                Function(s)
+                    Dim d As Object = ParseNumber(s)
+                    If d Is Nothing OrElse (Not options.AllowZero AndAlso CDbl(d) = 0) OrElse (Not options.AllowNegative AndAlso CDbl(d) < 0) Then Return Nothing
+                    Return d
+                End Function, v)
             If st = PromptStatus.None AndAlso options.UseDefaultValue Then Return New PromptDoubleResult(PromptStatus.OK, options.DefaultValue)
             Return New PromptDoubleResult(st, If(v Is Nothing, 0, CDbl(v) * unit))
         End Function

@@ -23,7 +23,8 @@ Public Class Commands
             Dim viewer As New GEViewer()
             viewer.m_Container = form
             form.Host1.Child = viewer
-            Application.ShowModalDialog(form)
+            ' A viewer that refused to start (its message already shown) leaves nothing to show.
+            If viewer.isGeStarted Then Application.ShowModalDialog(form)
         End Using
     End Sub
 End Class

@@ -78,11 +78,11 @@ Module BoundaryObject_Module
             Catch ex As ZwSoft.ZwCAD.Runtime.Exception
                 ' Interval between points
                 Dim dIntv As Double = (crv.EndParam - crv.StartParam) / 50
-                ' The step defaults to 1/50 of the parameter span. If the length reached at that
-                ' parameter is under 1 unit, the step becomes the parameter for a length of 1,
-                ' capped at a third of the span.
-                If crv.GetDistanceAtParameter(dIntv) < 1 Then
-                    dIntv = crv.GetParameterAtDistance(1)
+                ' The step defaults to 1/50 of the parameter span. If the length of the first step
+                ' is under 1 unit, the step becomes the parameter span for a length of 1, capped at
+                ' a third of the span.
+                If crv.GetDistanceAtParameter(crv.StartParam + dIntv) < 1 Then
+                    dIntv = crv.GetParameterAtDistance(1) - crv.StartParam
                     If dIntv > (crv.EndParam - crv.StartParam) / 3 Then
                         dIntv = (crv.EndParam - crv.StartParam) / 3
                     End If

@@ -37,11 +37,11 @@ Module ChangeUCS_Module
 
         origin = acCurDb.Ucsorg
 
-        ' Starting from a world UCS this gives x = (cos, sin) and y = (-sin, cos). For pi/2 that
-        ' is x = (0, 1) and y = (-1, 0).
-        xAxis = New Vector3d(a * Math.Cos(RotationAng) + b * Math.Sin(RotationAng), a * Math.Sin(RotationAng) + b * Math.Cos(RotationAng), 0)
+        ' Each axis is turned by RotationAng. Starting from a world UCS this gives x = (cos, sin)
+        ' and y = (-sin, cos). For pi/2 that is x = (0, 1) and y = (-1, 0).
+        xAxis = New Vector3d(a * Math.Cos(RotationAng) - b * Math.Sin(RotationAng), a * Math.Sin(RotationAng) + b * Math.Cos(RotationAng), 0)
 
-        yAxis = New Vector3d(-(c * Math.Cos(RotationAng) + d * Math.Sin(RotationAng)), -c * Math.Sin(RotationAng) + d * Math.Cos(RotationAng), 0)
+        yAxis = New Vector3d(c * Math.Cos(RotationAng) - d * Math.Sin(RotationAng), c * Math.Sin(RotationAng) + d * Math.Cos(RotationAng), 0)
 
         ' Taking Z as x cross y keeps the system right-handed.
         Dim Zaxis As Vector3d = xAxis.CrossProduct(yAxis)
@@ -66,6 +66,8 @@ Module ChangeUCS_Module
             db.ReadDwgFile(filename, System.IO.FileShare.Read, True, "")
             Return Matrix3d.Displacement(New Vector3d(db.Insbase.X, db.Insbase.Y, db.Insbase.Z))
         Catch ex As ZwSoft.ZwCAD.Runtime.Exception
+        Finally
+            db.Dispose()
         End Try
         Return Matrix3d.Identity
     End Function

@@ -241,9 +241,12 @@ Partial Public Class GEViewer
             ' 判断网络状态
             Dim i As Integer = 0
             If (FromZRX.InternetGetConnectedState(i, 0)) Then
-                ' This spins on the UI thread until IsOnline becomes nonzero; there is no other
-                ' exit from the loop.
-                While ge.IsOnline = 0
+                ' This waits on the UI thread until IsOnline becomes nonzero, for at most 30
+                ' seconds, and then goes on as when there is no connection.
+                Dim waited As Integer = 0
+                While ge.IsOnline = 0 AndAlso waited < 30000
+                    Thread.Sleep(100)
+                    waited += 100
                 End While
 
             Else
@@ -394,8 +397,9 @@ Partial Public Class GEViewer
             '以下代码主要用于保存图片
             Using bitmap As System.Drawing.Bitmap = System.Drawing.Image.FromHbitmap(hBitMap)
                 bitmap.Save(CStr(expFName))
-                DeleteDC(hdcSrc)
+                ReleaseDC(hWnd, hdcSrc)
                 DeleteDC(hdcDest)
+                DeleteObject(hBitMap)
             End Using
         End If
 
@@ -550,12 +554,12 @@ Partial Public Class GEViewer
                 'imageHeight
                 Dim imageHeight As Double = 111.19492664455873
                 Dim imageScale As Double
-                ' The two terrain probes sit at (-Width, -Height) and (Width, Height) in screen
-                ' coordinates. Their latitude difference in degrees times imageHeight gives the
-                ' picture height in kilometres. tempPt is also the point whose coordinates are
-                ' tagged onto the image below.
-                Dim tempPt As EARTHLib.PointOnTerrainGE = ge.GetPointOnTerrainFromScreenCoords(0 - Picture1.Width, 0 - Picture1.Height)
-                imageScale = (ge.GetPointOnTerrainFromScreenCoords(Picture1.Width, Picture1.Height).Latitude - tempPt.Latitude) * imageHeight
+                ' The two terrain probes sit at (-1, -1) and (1, 1) in normalised screen
+                ' coordinates, the view's lower-left and upper-right corners. Their latitude
+                ' difference in degrees times imageHeight gives the picture height in kilometres.
+                ' tempPt is also the point whose coordinates are tagged onto the image below.
+                Dim tempPt As EARTHLib.PointOnTerrainGE = ge.GetPointOnTerrainFromScreenCoords(-1, -1)
+                imageScale = (ge.GetPointOnTerrainFromScreenCoords(1, 1).Latitude - tempPt.Latitude) * imageHeight
 
                 ' Cases follow the item order added in initRes. Index 7, Kilometers, has no case,
                 ' so the value stays in kilometres. For example, 1.112 km with Meters (index 6)

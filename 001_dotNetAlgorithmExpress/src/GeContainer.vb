@@ -26,7 +26,7 @@ Public Class GeContainer
         ' Wheel messages are posted to the viewer's render window and still passed on, since False
         ' is returned.
         If m.Msg = WM_MouseWheel And ge.isGeStarted Then
-            NativeMethods.PostMessage(ge.GEHrender, WM_MouseWheel, CType(m.WParam, Integer), CType(m.LParam, Integer))
+            NativeMethods.PostMessage(ge.GEHrender, WM_MouseWheel, m.WParam, m.LParam)
         Else
             ' Returning True swallows a title-bar double-click.
             If m.Msg = WM_SYSCOMMAND AndAlso CType(m.WParam, Integer) = SC_DOUBLECLICK Then

@@ -22,11 +22,11 @@ Module GetBoundPts_Module
                 ' The last vertex has no next point, so the segment runs to EndParam.
                 Try
                     nextPlEntPt = HatchBoundEnt.GetPoint3dAt(i + 1)
-                    nextParam = HatchBoundEnt.GetParameterAtPoint(nextPlEntPt)
+                    nextParam = i + 1
                 Catch ex As Exception
                     nextParam = HatchBoundEnt.EndParam
                 End Try
-                Dim curParam As Double = HatchBoundEnt.GetParameterAtPoint(plEntPt)
+                Dim curParam As Double = i
                 Dim startParam As Double = curParam
                 ' At 100 or more, the step stays at one twentieth of the segment's parameter span.
                 Dim deltaParams As Double = (nextParam - curParam) / 20

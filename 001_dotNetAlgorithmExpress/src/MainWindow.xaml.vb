@@ -518,6 +518,9 @@ Partial Public Class MainDlg
 
                 Dim block_scale_WarningContent As String = FromZRX.LoadRes(320, "Invalid scale value.")
                 WarningBox(block_scale_WarningContent)
+            ElseIf CDbl(x_image_scale_value.Text) = 0 Then
+                Dim block_scale_WarningContent As String = FromZRX.LoadRes(320, "Invalid scale value.")
+                WarningBox(block_scale_WarningContent)
             Else
                 scaleX = CDbl(x_image_scale_value.Text)
                 Conform_image_point += 1
@@ -770,6 +773,8 @@ Partial Public Class MainDlg
 
         Dim boundaryPointResult As PromptPointResult = TryCast(boundaryResult, PromptPointResult)
         If ZcHatchBounds.Count = 0 OrElse boundaryPointResult Is Nothing OrElse boundaryPointResult.Status = PromptStatus.Cancel Then
+            ' The hidden item is erased, so it does not stay in the drawing.
+            DeleteBlock(InsertedEntID)
             Exit Sub
         End If
 
@@ -802,6 +807,7 @@ Partial Public Class MainDlg
 
                 'Delete the boundaryPoints to make sure there is no entity remain from this stage to the next stage
                 DeleteLastObject(newBoundPlineID)
+                DeleteBlock(InsertedEntID)
                 Exit Sub
 
             End If
@@ -813,6 +819,7 @@ Partial Public Class MainDlg
             hatchClipObjs = FilterObject_Module.FilterObject(newBoundPlineID, plEntPts, tabFlag)
 
             If hatchClipObjs.Count = 0 Then
+                DeleteBlock(InsertedEntID)
                 Exit Sub
             End If
 
@@ -1589,18 +1596,18 @@ Partial Public Class MainDlg
 
         ' The side database is created without a default drawing so ReadDwgFile can fill it; the
         ' second argument marks it as not tied to a document.
-        Dim dbNew As New Database(False, True)
-        dbNew.ReadDwgFile(file1, System.IO.FileShare.Read, True, "")
+        Using dbNew As New Database(False, True)
+            dbNew.ReadDwgFile(file1, System.IO.FileShare.Read, True, "")
 
-        ' Lock down the current document to prevent modification from 
-        ' other thread then transaction is started:
-        Using docLock As DocLock = ZcDoc.LockDocument()
-            ' Insert copies the whole side drawing into a definition named BlockName, replacing
-            ' one of that name. The side database is disposed right after. An exception from
-            ' ReadDwgFile leaves this method.
-            Dim model As ObjectId = ZcCurDb.Insert(BlockName, dbNew, True)
-            dbNew.Dispose()
-            Return model
+            ' Lock down the current document to prevent modification from 
+            ' other thread then transaction is started:
+            Using docLock As DocLock = ZcDoc.LockDocument()
+                ' Insert copies the whole side drawing into a definition named BlockName, replacing
+                ' one of that name. The side database is disposed when this method is left. An
+                ' exception from ReadDwgFile or Insert leaves this method.
+                Dim model As ObjectId = ZcCurDb.Insert(BlockName, dbNew, True)
+                Return model
+            End Using
         End Using
     End Function
 

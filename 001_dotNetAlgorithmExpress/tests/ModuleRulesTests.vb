@@ -63,6 +63,25 @@ Public Class ModuleRulesTests
             Assert.True(pl.GetPointAtParameter(0.15 * i) = pts(i))
         Next
         Assert.True(New Point3d(10, 0, 0) = pts(7))
+        ' Open, ending where it starts: the closing half circle is sampled too, not cut by a chord.
+        Dim open As New Polyline
+        open.AddVertexAt(0, New Point2d(0, 0), 0, 0, 0)
+        open.AddVertexAt(1, New Point2d(10, 0), 1, 0, 0)
+        open.AddVertexAt(2, New Point2d(0, 0), 0, 0, 0)
+        pts = GetBoundPts_Module.GetBoundPts(open)
+        Assert.Equal(9, pts.Count)
+        For i As Integer = 1 To 7
+            Assert.True(open.GetPointAtParameter(1 + 0.15 * (i - 1)) = pts(i))
+        Next
+    End Sub
+
+    <Fact>
+    Public Sub RotateUCSTurnsTheCurrentAxesFromARotatedUcs()
+        Dim ed As Editor = NewDrawing().Editor
+        ChangeUCS_Module.RotateUCS(Math.PI / 2)
+        ChangeUCS_Module.RotateUCS(Math.PI / 2)
+        Dim p As Point3d = New Point3d(1, 2, 0).TransformBy(ed.CurrentUserCoordinateSystem)
+        Assert.True(New Point3d(-1, -2, 0) = p, p.ToString())
     End Sub
 
     <Fact>

@@ -347,9 +347,11 @@ namespace HelpSystem
                 }
             }
         }
+        private System.Windows.Forms.ContextMenuStrip cmsPrint;
         private void OnClick_PrintButton(object sender, RoutedEventArgs e)
         {
-            System.Windows.Forms.ContextMenuStrip cmsPrint = new System.Windows.Forms.ContextMenuStrip();
+            cmsPrint?.Dispose();
+            cmsPrint = new System.Windows.Forms.ContextMenuStrip();
             cmsPrint.Items.Add(HelpSystemResourceUtil.GetString("IDS_PRINT"), null, PrintMenuItem_Click);
             cmsPrint.Items.Add(HelpSystemResourceUtil.GetString("IDS_PRINT_PREVIEW"), null, PrintMenuItem_Click);
             Window parent = Window.GetWindow(PrintButton);
@@ -457,8 +459,8 @@ namespace HelpSystem
                 {
                     targetItem2 = _viewModel.AllFileList.Find(pItem => pItem.id == targetItem.ParentId);
                     targetItem = targetItem2;
-                } while (targetItem2.Position == null && targetItem2.ParentId != 0);
-                menuItem.FileDisplayName = str + " - - " + targetItem2.Position;
+                } while (targetItem2 != null && targetItem2.Position == null && targetItem2.ParentId != 0);
+                menuItem.FileDisplayName = str + " - - " + targetItem2?.Position;
                 menuItem.Id = item.id;
                 MenuList.Add(menuItem);
             }
@@ -733,7 +735,7 @@ namespace HelpSystem
                       //TreeViewItem将tag绑定为TreeViewModel，控制展开目录树,ParentId=0为根节点
                       if (targetItem != null)
                       {
-                          if (targetItem.id != (mw.HelpFileTree.SelectedItem as TreeViewModel).id)
+                          if (targetItem.id != (mw.HelpFileTree.SelectedItem as TreeViewModel)?.id)
                           {
                               //遍历找到根结点
                               List<TreeViewModel> ParentList = new List<TreeViewModel>();
@@ -874,7 +876,7 @@ namespace HelpSystem
                     List<TreeViewModel> targetList = listView.ItemsSource as List<TreeViewModel>;
                     if (targetList != null)
                     {
-                        TreeViewModel targetItem = targetList.Find(pItem => pItem.id == (HelpFileTree.SelectedItem as TreeViewModel).id);
+                        TreeViewModel targetItem = targetList.Find(pItem => pItem.id == (HelpFileTree.SelectedItem as TreeViewModel)?.id);
                         if (targetItem != null)
                         {
                             listView.SelectedItem = targetItem;
@@ -898,10 +900,10 @@ namespace HelpSystem
             {
                 HelpUI.Dispatcher.BeginInvoke(DispatcherPriority.Loaded, new ThreadStart(() =>
                     {
-                        List<TreeViewModel> targetList = ((listView.ItemsSource as ObservableCollection<TreeViewModel>).ToList<TreeViewModel>());
+                        List<TreeViewModel> targetList = ((listView.ItemsSource as ObservableCollection<TreeViewModel>)?.ToList<TreeViewModel>());
                         if (targetList != null)
                         {
-                            TreeViewModel targetItem = targetList.Find(pItem => pItem.id == (HelpFileTree.SelectedItem as TreeViewModel).id);
+                            TreeViewModel targetItem = targetList.Find(pItem => pItem.id == (HelpFileTree.SelectedItem as TreeViewModel)?.id);
                             if (targetItem != null)
                             {
                                 listView.SelectedItem = targetItem;

@@ -675,7 +675,7 @@ namespace HelpSystem
         private string GetFullPath(string path)
         {
             string nullPath;
-            if (path != "")
+            if (!string.IsNullOrEmpty(path))
             {          
                 nullPath = "file:///" + HelpOriginPath + "\\" + path;
             }
@@ -781,7 +781,7 @@ namespace HelpSystem
                     _deletefromFavoritCommand = new RelayCommand(param =>
                     {
                         FavoriteList.Remove(CurrentSelectItem);
-                        if (FavoriteList.Count() >= 2)
+                        if (FavoriteList.Count() >= 1)
                         {
                             CurrentSelectItem = FavoriteList.First();
 
@@ -1145,6 +1145,7 @@ namespace HelpSystem
                         {
                             ContentOfFile = ContentOfFile + strNextLine + "\r\n";
                         }
+                        rdr.Close();
 
                         DataRow drow = ds.Tables[DataTableName].NewRow();
 
@@ -1541,7 +1542,7 @@ namespace HelpSystem
 
                         oneItem.FilePath = nOleDbDataReader["FilePath"].ToString();
 
-                        oneItem.Title = nOleDbDataReader["Title"].ToString() != null ?
+                        oneItem.Title = nOleDbDataReader["Title"].ToString() != "" ?
                             nOleDbDataReader["Title"].ToString() : nOleDbDataReader["FileName"].ToString();
                         oneItem.KeyName = nOleDbDataReader["KeyName"].ToString();
                         oneItem.FileName = nOleDbDataReader["FileName"].ToString();
@@ -1616,7 +1617,7 @@ namespace HelpSystem
 
                     oneItem.FilePath = nOleDbDataReader["FilePath"].ToString();
                     oneItem.FileName = nOleDbDataReader["FileName"].ToString();
-                    oneItem.Title = nOleDbDataReader["Title"].ToString() != null ?
+                    oneItem.Title = nOleDbDataReader["Title"].ToString() != "" ?
                             nOleDbDataReader["Title"].ToString() : nOleDbDataReader["FileName"].ToString();
                     oneItem.KeyName = nOleDbDataReader["KeyName"].ToString();
                     oneItem.ParentId = Convert.ToInt32(nOleDbDataReader["ParentID"].ToString());
@@ -1663,9 +1664,9 @@ namespace HelpSystem
 
                 nOleDbConnection.Close();
             }
-            catch
+            catch (Exception ex)
             {
-
+                System.Windows.Forms.MessageBox.Show(ex.Message);
             }
         }
 
@@ -1693,8 +1694,6 @@ namespace HelpSystem
 
             try
             {
-                m_SearchText = m_SearchText.Replace("'", "''");
-                
                 string strFilePath = Item.FilePath.Replace("file:///" + HelpOriginPath + "\\", "");
 
                 nOleDbCommand.CommandText = "SELECT * FROM " + DataTableName + " Where [FilePath]=?";
@@ -1709,6 +1708,7 @@ namespace HelpSystem
                     pFileInfo1.FileName = nOleDbDataReader["FileName"].ToString();
                     pFileInfo1.FilePath = nOleDbDataReader["FilePath"].ToString();
                     pFileInfo1.ParentId = Convert.ToInt32(nOleDbDataReader["ParentID"].ToString());
+                    pFileInfo1.id = Convert.ToInt32(nOleDbDataReader["ID"].ToString());
                 }
 
                 nOleDbDataReader.Close();
@@ -1740,7 +1740,7 @@ namespace HelpSystem
                 {
                     TreeViewModel pFileInfo1 = new TreeViewModel();
 
-                    pFileInfo1.Title = nOleDbDataReader["Title"].ToString() != null ? nOleDbDataReader["Title"].ToString() : nOleDbDataReader["FileName"].ToString();
+                    pFileInfo1.Title = nOleDbDataReader["Title"].ToString() != "" ? nOleDbDataReader["Title"].ToString() : nOleDbDataReader["FileName"].ToString();
                     pFileInfo1.KeyName = nOleDbDataReader["KeyName"].ToString();
                     pFileInfo1.FileName = nOleDbDataReader["FileName"].ToString();
                     pFileInfo1.FilePath = nOleDbDataReader["FilePath"].ToString();

@@ -17,15 +17,9 @@ Module GetBoundPts_Module
                 ' This is a rough length estimate. For example, EndAngle 1 and Radius 10 give
                 ' about 31.4, which selects the 0.15 step.
                 Dim roughArcLen As Double = arc.EndAngle * arc.Radius * Math.PI
-                Dim nextPlEntPt As Point3d
-                Dim nextParam As Double
-                ' The last vertex has no next point, so the segment runs to EndParam.
-                Try
-                    nextPlEntPt = HatchBoundEnt.GetPoint3dAt(i + 1)
-                    nextParam = i + 1
-                Catch ex As Exception
-                    nextParam = HatchBoundEnt.EndParam
-                End Try
+                ' A polyline's parameter at vertex i is i, so the segment runs from i to i + 1;
+                ' for the closing segment of a closed polyline that is EndParam.
+                Dim nextParam As Double = i + 1
                 Dim curParam As Double = i
                 Dim startParam As Double = curParam
                 ' At 100 or more, the step stays at one twentieth of the segment's parameter span.

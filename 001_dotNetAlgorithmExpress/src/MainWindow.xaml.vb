@@ -513,12 +513,9 @@ Partial Public Class MainDlg
 
             Screen_image_point += 1
 
-            If Not IsNumeric(x_image_scale_value.Text) Or x_image_scale_value.Text = "" Then
+            If Not IsNumeric(x_image_scale_value.Text) Or x_image_scale_value.Text = "" OrElse CDbl(x_image_scale_value.Text) = 0 Then
 
 
-                Dim block_scale_WarningContent As String = FromZRX.LoadRes(320, "Invalid scale value.")
-                WarningBox(block_scale_WarningContent)
-            ElseIf CDbl(x_image_scale_value.Text) = 0 Then
                 Dim block_scale_WarningContent As String = FromZRX.LoadRes(320, "Invalid scale value.")
                 WarningBox(block_scale_WarningContent)
             Else

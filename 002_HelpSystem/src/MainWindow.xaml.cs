@@ -31,7 +31,7 @@ namespace HelpSystem
         //关键字绑定
         public static readonly DependencyProperty CurrentSelectItemProperty =
             DependencyProperty.Register("CurrentSelectItem", typeof(TreeViewModel), typeof(MainWindow),
-                new PropertyMetadata(OnCurrentSelectItenChanged));
+                new PropertyMetadata(OnCurrentSelectItemChanged));
         public TreeViewModel CurrentSelectItem
         {
             get { return (TreeViewModel)GetValue(CurrentSelectItemProperty); }
@@ -629,7 +629,7 @@ namespace HelpSystem
                 strFragment = uri.Fragment.Replace("%20", " ");
                 if (strFileName.IndexOf("/") == -1)
                 {
-                    string str = _viewModel.HistoryList[_viewModel.NcurrrentIndex].FilePath;
+                    string str = _viewModel.HistoryList[_viewModel.CurrentIndex].FilePath;
                     if (-1 != str.LastIndexOf(@"\"))
                     {
                         str = str.Substring(0, str.LastIndexOf(@"\"));
@@ -724,7 +724,7 @@ namespace HelpSystem
         /// </summary>
         /// <param name="obj"></param>
         /// <param name="args"></param>
-        private static void OnCurrentSelectItenChanged(DependencyObject obj, DependencyPropertyChangedEventArgs args)
+        private static void OnCurrentSelectItemChanged(DependencyObject obj, DependencyPropertyChangedEventArgs args)
         {
             MainWindow mw = (MainWindow)obj;
             if (mw.HelpFileTree.IsVisible)

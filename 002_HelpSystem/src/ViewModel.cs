@@ -131,7 +131,7 @@ namespace HelpSystem
             }
         }
 
-        public int NcurrrentIndex
+        public int CurrentIndex
         {
             get
             {
@@ -305,19 +305,19 @@ namespace HelpSystem
             }
         }
 
-        bool _isMenuSelecetd = false;
-        public bool IsMenuSelecetd
+        bool _isMenuSelected = false;
+        public bool IsMenuSelected
         {
             get
             {
-                return _isMenuSelecetd;
+                return _isMenuSelected;
             }
             set
             {
-                if (_isMenuSelecetd != value)
+                if (_isMenuSelected != value)
                 {
-                    _isMenuSelecetd = value;
-                    OnPropertyChanged("IsMenuSelecetd");
+                    _isMenuSelected = value;
+                    OnPropertyChanged("IsMenuSelected");
                 }
             }
         }
@@ -601,7 +601,6 @@ namespace HelpSystem
                     strFilesPath = HelpOriginPath + "\\" + nRootNode.Attributes["Local"].Value;
                     if (System.IO.File.Exists(strFilesPath))
                     {
-                        XmlDocument xmlDoc2 = new XmlDocument();
                         xmlDoc.Load(strFilesPath);
 
                         XmlNode nCommandRootNode = xmlDoc.SelectSingleNode("CommandRoot");
@@ -674,27 +673,27 @@ namespace HelpSystem
 
         private string GetFullPath(string path)
         {
-            string nullPath;
+            string fullPath;
             if (!string.IsNullOrEmpty(path))
             {          
-                nullPath = "file:///" + HelpOriginPath + "\\" + path;
+                fullPath = "file:///" + HelpOriginPath + "\\" + path;
             }
             else
-                nullPath = null;
+                fullPath = null;
 
-            return nullPath;
+            return fullPath;
         }
 
         private string GetRelativePath(string path)
         {
-            string nullPath = null;
+            string relativePath = null;
             if (path != null)
             {
-                nullPath = path.Replace("file:///", "");
-                nullPath = nullPath.Replace("/", "\\");
-                nullPath = nullPath.Replace(HelpOriginPath + "\\", ""); 
+                relativePath = path.Replace("file:///", "");
+                relativePath = relativePath.Replace("/", "\\");
+                relativePath = relativePath.Replace(HelpOriginPath + "\\", ""); 
             }
-            return nullPath;
+            return relativePath;
         }
 
         private void GetSingleNodeInfo(TreeViewModel NodeInfo, XmlNode nNode, int nParentIndex)
@@ -764,7 +763,7 @@ namespace HelpSystem
 
                         root.HelpFavorList.SelectedItem = Item;
                         root.HelpFavorList.Focus();
-                    }, aram => !m_FavoriteList.Contains(CurrentSelectItem) &&
+                    }, param => !m_FavoriteList.Contains(CurrentSelectItem) &&
                                 CurrentSelectItem != null && CurrentSelectItem.FilePath != null);
                 }
                 return _addFavoriteCommand;
@@ -790,7 +789,7 @@ namespace HelpSystem
                         }
                         else
                             CurrentSelectItem = null;
-                    }, aram => m_FavoriteList.Contains(CurrentSelectItem) &&
+                    }, param => m_FavoriteList.Contains(CurrentSelectItem) &&
                                 CurrentSelectItem != null && CurrentSelectItem.FilePath != null);
                 }
                 return _deletefromFavoritCommand;
@@ -1010,20 +1009,20 @@ namespace HelpSystem
                 myTable.Name = DataTableName;
 
 
-                ADOX.Column StudentIDTable = new ADOX.Column();
-                StudentIDTable.ParentCatalog = catlog;
-                StudentIDTable.Type = ADOX.DataTypeEnum.adInteger;
-                StudentIDTable.Name = "ID";
-                StudentIDTable.Properties["Jet OLEDB:Allow Zero Length"].Value = false;
-                StudentIDTable.Properties["AutoIncrement"].Value = true;
-                myTable.Columns.Append(StudentIDTable,
+                ADOX.Column IDLabel = new ADOX.Column();
+                IDLabel.ParentCatalog = catlog;
+                IDLabel.Type = ADOX.DataTypeEnum.adInteger;
+                IDLabel.Name = "ID";
+                IDLabel.Properties["Jet OLEDB:Allow Zero Length"].Value = false;
+                IDLabel.Properties["AutoIncrement"].Value = true;
+                myTable.Columns.Append(IDLabel,
                     ADOX.DataTypeEnum.adInteger, 0);
 
-                ADOX.Column FileNameTable = new ADOX.Column();
-                FileNameTable.ParentCatalog = catlog;
-                FileNameTable.Name = "FilePath";
-                FileNameTable.Properties["Jet OLEDB:Allow Zero Length"].Value = false;
-                myTable.Columns.Append(FileNameTable,
+                ADOX.Column FilePathLabel = new ADOX.Column();
+                FilePathLabel.ParentCatalog = catlog;
+                FilePathLabel.Name = "FilePath";
+                FilePathLabel.Properties["Jet OLEDB:Allow Zero Length"].Value = false;
+                myTable.Columns.Append(FilePathLabel,
                     ADOX.DataTypeEnum.adVarWChar, 256);
 
 
@@ -1316,7 +1315,6 @@ namespace HelpSystem
 
             string strImageRelativePath = null;
             string strJSRelativePath = null;
-            string strRelativePath = null;
             if (strFileContent != null)
             {
                 int firstIndex = strFullName.LastIndexOf("\\");

@@ -24,7 +24,7 @@ Partial Public Class GEViewer
     Private fname As String
     Private GEExt As EARTHLib.ViewExtentsGE ' 定义一个Google基准数据
     Private Const EARTH_RADIUS As Integer = 6371
-    Private Const sGeVersionMaxSurport As String = "7.1.2.2041"
+    Private Const sGeVersionMaxSupport As String = "7.1.2.2041"
 
     ' Google Earth基本信息
     Private ge As EARTHLib.ApplicationGE = Nothing
@@ -74,7 +74,7 @@ Partial Public Class GEViewer
         Return True
     End Function
     ''' <summary>
-    ''' This rejects only a parsed version strictly above sGeVersionMaxSurport, compared field by
+    ''' This rejects only a parsed version strictly above sGeVersionMaxSupport, compared field by
     ''' field: 7.1.2.3000 is refused, 7.1.1.9999 accepted. Null or empty is refused, while a string
     ''' that fails to parse is accepted.
     ''' </summary>
@@ -91,7 +91,7 @@ Partial Public Class GEViewer
         Dim nCurVer3 As Integer = 1
         Dim nCurVer4 As Integer = 0
         If GetVerNumberFromVerString(sCurVer, nCurVer1, nCurVer2, nCurVer3, nCurVer4) = True Then
-            Dim sMaxVer As String = sGeVersionMaxSurport
+            Dim sMaxVer As String = sGeVersionMaxSupport
             If GetVerNumberFromVerString(sMaxVer, nMaxVer1, nMaxVer2, nMaxVer3, nMaxVer4) Then
                 If (nCurVer1 > nMaxVer1) Or
                     (nCurVer1 = nMaxVer1 And nCurVer2 > nMaxVer2) Or
@@ -136,7 +136,7 @@ Partial Public Class GEViewer
         Dim sConfigPath As String
         Dim sRegFldItem As String
 
-        nValue = -2147483647 'HKEY_CURRENT_USER
+        nValue = Microsoft.Win32.RegistryHive.CurrentUser
         sConfigPath = Utils.Utils.getConfigPath()
         sRegFldItem = "ZW_GE_UNIT"
         sValue = Regedit_Module.GetString(nValue, sConfigPath, sRegFldItem)
@@ -146,7 +146,7 @@ Partial Public Class GEViewer
             ' back.
             Combo1.SelectedIndex = 6
             '保存到Reg
-            nValue = -2147483647 'HKEY_CURRENT_USER           
+            nValue = Microsoft.Win32.RegistryHive.CurrentUser
             sRegFldItem = "ZW_GE_UNIT"
             sConfigPath = Utils.Utils.getConfigPath()
             sDefaultValue = "6"
@@ -155,7 +155,7 @@ Partial Public Class GEViewer
             Combo1.SelectedIndex = CInt(sValue)
         End If
 
-        nValue = -2147483647 'HKEY_CURRENT_USER
+        nValue = Microsoft.Win32.RegistryHive.CurrentUser
         sRegFldItem = "ZW_GE_BWPic"
         sConfigPath = Utils.Utils.getConfigPath()
         sBW = Regedit_Module.GetString(nValue, sConfigPath, sRegFldItem)
@@ -195,7 +195,7 @@ Partial Public Class GEViewer
                     End If
                 End If
                 If Not IsSupportedVersion(fileversion) Then
-                    System.Windows.Forms.MessageBox.Show(String.Format(FromZRX.LoadRes(372, "Sorry, Goolge Earth only supports the preview release ({0}) of Google Earth."), sGeVersionMaxSurport), "ZWCAD", MessageBoxButtons.OK, MessageBoxIcon.Information)
+                    System.Windows.Forms.MessageBox.Show(String.Format(FromZRX.LoadRes(372, "Sorry, Goolge Earth only supports the preview release ({0}) of Google Earth."), sGeVersionMaxSupport), "ZWCAD", MessageBoxButtons.OK, MessageBoxIcon.Information)
                     If isNew Then
                         killPro()
                     End If
@@ -209,7 +209,7 @@ Partial Public Class GEViewer
                     ' failure retries creation once, and a second failure lands in the inner
                     ' Catch.
                     If (Not isNew And Not IsSupportedVersion(fileversion)) Then
-                        System.Windows.Forms.MessageBox.Show(String.Format(FromZRX.LoadRes(372, "Sorry, Goolge Earth only supports the preview release ({0}) of Google Earth."), sGeVersionMaxSurport), "ZWCAD", MessageBoxButtons.OK, MessageBoxIcon.Information)
+                        System.Windows.Forms.MessageBox.Show(String.Format(FromZRX.LoadRes(372, "Sorry, Goolge Earth only supports the preview release ({0}) of Google Earth."), sGeVersionMaxSupport), "ZWCAD", MessageBoxButtons.OK, MessageBoxIcon.Information)
                         Return
                     End If
                     ge = DirectCast(Activator.CreateInstance(Marshal.GetTypeFromCLSID(New Guid("8097D7E9-DB9E-4AEF-9B28-61D82A1DF784"))), EARTHLib.ApplicationGE)
@@ -219,14 +219,14 @@ Partial Public Class GEViewer
                     If getProc(proc) Then
                         fileversion = proc(0).MainModule.FileVersionInfo.FileVersion
                         If Not IsSupportedVersion(fileversion) Then
-                            str = String.Format(FromZRX.LoadRes(372, "Sorry, Goolge Earth only supports the preview release ({0}) of Google Earth."), sGeVersionMaxSurport)
+                            str = String.Format(FromZRX.LoadRes(372, "Sorry, Goolge Earth only supports the preview release ({0}) of Google Earth."), sGeVersionMaxSupport)
                             If isNew Then
                                 killPro()
                             End If
                         End If
                     Else
                         If isNew Then
-                            str = String.Format(FromZRX.LoadRes(372, "Sorry, Goolge Earth only supports the preview release ({0}) of Google Earth."), sGeVersionMaxSurport)
+                            str = String.Format(FromZRX.LoadRes(372, "Sorry, Goolge Earth only supports the preview release ({0}) of Google Earth."), sGeVersionMaxSupport)
                         End If
                     End If
                     System.Windows.Forms.MessageBox.Show(str, "ZWCAD", MessageBoxButtons.OK, MessageBoxIcon.Information)
@@ -262,15 +262,15 @@ Partial Public Class GEViewer
 
             ResizeGoogleControl()
             If isNew Then
-                nValue = -2147483647 'HKEY_CURRENT_USER
+                nValue = Microsoft.Win32.RegistryHive.CurrentUser
                 sConfigPath = Utils.Utils.getConfigPath()
                 sRegFldItem = "FocusPointLatitude"
                 Dim lat As Double = CDbl(Regedit_Module.GetString(nValue, sConfigPath, sRegFldItem))
-                nValue = -2147483647 'HKEY_CURRENT_USER
+                nValue = Microsoft.Win32.RegistryHive.CurrentUser
                 sRegFldItem = "FocusPointLongitude"
                 sConfigPath = Utils.Utils.getConfigPath()
                 Dim lng As Double = CDbl(Regedit_Module.GetString(nValue, sConfigPath, sRegFldItem))
-                nValue = -2147483647 'HKEY_CURRENT_USER
+                nValue = Microsoft.Win32.RegistryHive.CurrentUser
                 sRegFldItem = "Range"
                 sConfigPath = Utils.Utils.getConfigPath()
                 Dim range As Double = CDbl(Regedit_Module.GetString(nValue, sConfigPath, sRegFldItem))
@@ -359,16 +359,16 @@ Partial Public Class GEViewer
         ' render window.
         getPicture(exportFilePath)
         '2、保存 单色、 彩色的选择
-        Dim sFontname As String
+        Dim sValue As String
         If chkBW.IsChecked Then
-            sFontname = "1"
+            sValue = "1"
         Else
-            sFontname = "0"
+            sValue = "0"
         End If
-        Dim lFontsize As Integer = -2147483647 'HKEY_CURRENT_USER
-        Dim sFontfld As String = Utils.Utils.getConfigPath()
-        Dim sFontitem As String = "ZW_GE_BWPic"
-        Regedit_Module.SetString(lFontsize, sFontfld, sFontitem, sFontname)
+        Dim nValue As Integer = Microsoft.Win32.RegistryHive.CurrentUser
+        Dim sConfigPath As String = Utils.Utils.getConfigPath()
+        Dim sRegFldItem As String = "ZW_GE_BWPic"
+        Regedit_Module.SetString(nValue, sConfigPath, sRegFldItem, sValue)
         ' 3、关闭wpf 
 
         m_Container.Close()
@@ -377,8 +377,7 @@ Partial Public Class GEViewer
         InsertImage(exportFilePath)
     End Sub
     ''' <summary>
-    ''' This copies a Picture1-sized block from the top-left of the render window. 13369376 is
-    ''' SRCCOPY.
+    ''' This copies a Picture1-sized block from the top-left of the render window.
     ''' </summary>
     Private Sub getColorPic(ByRef expFName As Object)
         Dim Width As Integer = Picture1.Width
@@ -393,7 +392,7 @@ Partial Public Class GEViewer
             Dim hBitMap As IntPtr = CreateCompatibleBitmap(hdcSrc, Width, Height)
             Dim hdcDest As IntPtr = CreateCompatibleDC(hdcSrc)
             SelectObject(hdcDest, hBitMap)
-            BitBlt(hdcDest, 0, 0, Width, Height, hdcSrc, 0, 0, 13369376)
+            BitBlt(hdcDest, 0, 0, Width, Height, hdcSrc, 0, 0, System.Drawing.CopyPixelOperation.SourceCopy)
             '以下代码主要用于保存图片
             Using bitmap As System.Drawing.Bitmap = System.Drawing.Image.FromHbitmap(hBitMap)
                 bitmap.Save(CStr(expFName))
@@ -421,19 +420,19 @@ Partial Public Class GEViewer
         Dim sRegFldItem As String
         '记录视阈
         ' 1、获取当前视阈
-        rValue = -2147483647 'HKEY_CURRENT_USER
+        rValue = Microsoft.Win32.RegistryHive.CurrentUser
         sRegFldItem = "FocusPointLatitude"
         sConfigPath = Utils.Utils.getConfigPath()
         ' The saved camera is the local object, after any adjustment, and the constructor restores
         ' it next time for an owned instance.
         Regedit_Module.SetString(rValue, sConfigPath, sRegFldItem, cam.FocusPointLatitude)
 
-        rValue = -2147483647 'HKEY_CURRENT_USER
+        rValue = Microsoft.Win32.RegistryHive.CurrentUser
         sRegFldItem = "FocusPointLongitude"
         sConfigPath = Utils.Utils.getConfigPath()
         Regedit_Module.SetString(rValue, sConfigPath, sRegFldItem, cam.FocusPointLongitude)
 
-        rValue = -2147483647 'HKEY_CURRENT_USER
+        rValue = Microsoft.Win32.RegistryHive.CurrentUser
         sRegFldItem = "Range"
         sConfigPath = Utils.Utils.getConfigPath()
         Regedit_Module.SetString(rValue, sConfigPath, sRegFldItem, cam.Range)
@@ -468,19 +467,19 @@ Partial Public Class GEViewer
 
     End Sub
     Private Sub Combo1_SelectionChanged(sender As Object, e As SelectionChangedEventArgs) Handles Combo1.SelectionChanged
-        Dim sFontname As String
-        Dim lFontsize As Integer
-        Dim sFontfld As String
-        Dim sFontitem As String
+        Dim sValue As String
+        Dim nValue As Integer
+        Dim sConfigPath As String
+        Dim sRegFldItem As String
 
         '保存到Reg
-        lFontsize = -2147483647 'HKEY_CURRENT_USER
-        sFontitem = "ZW_GE_UNIT"
-        sFontfld = Utils.Utils.getConfigPath()
-        sFontname = Combo1.SelectedIndex
-        Regedit_Module.SetString(lFontsize, sFontfld, sFontitem, sFontname)
+        nValue = Microsoft.Win32.RegistryHive.CurrentUser
+        sRegFldItem = "ZW_GE_UNIT"
+        sConfigPath = Utils.Utils.getConfigPath()
+        sValue = Combo1.SelectedIndex
+        Regedit_Module.SetString(nValue, sConfigPath, sRegFldItem, sValue)
 
-        Combo1.SelectedIndex = CInt(sFontname)
+        Combo1.SelectedIndex = CInt(sValue)
 
     End Sub
 
@@ -551,15 +550,15 @@ Partial Public Class GEViewer
                 ' Set orientation and size of the raster image
                 acPt3dOrg = acPtRes.Value
 
-                'imageHeight
-                Dim imageHeight As Double = 111.19492664455873
+                ' Kilometres per degree of latitude
+                Dim kmPerDegree As Double = EARTH_RADIUS * Math.PI / 180
                 Dim imageScale As Double
                 ' The two terrain probes sit at (-1, -1) and (1, 1) in normalised screen
                 ' coordinates, the view's lower-left and upper-right corners. Their latitude
-                ' difference in degrees times imageHeight gives the picture height in kilometres.
+                ' difference in degrees times kmPerDegree gives the picture height in kilometres.
                 ' tempPt is also the point whose coordinates are tagged onto the image below.
                 Dim tempPt As EARTHLib.PointOnTerrainGE = ge.GetPointOnTerrainFromScreenCoords(-1, -1)
-                imageScale = (ge.GetPointOnTerrainFromScreenCoords(1, 1).Latitude - tempPt.Latitude) * imageHeight
+                imageScale = (ge.GetPointOnTerrainFromScreenCoords(1, 1).Latitude - tempPt.Latitude) * kmPerDegree
 
                 ' Cases follow the item order added in initRes. Index 7, Kilometers, has no case,
                 ' so the value stays in kilometres. For example, 1.112 km with Meters (index 6)
@@ -584,8 +583,8 @@ Partial Public Class GEViewer
                 ' The U vector is the aspect ratio times the height, so the picture keeps its
                 ' pixel proportions. For example, 800×600 pixels at a height of 1000 gives a U of
                 ' 1333.3.
-                Dim myResulotion = acRaster.ImageWidth / acRaster.ImageHeight
-                acVecU = New Vector3d(myResulotion * imageScale, 0, 0)
+                Dim aspectRatio = acRaster.ImageWidth / acRaster.ImageHeight
+                acVecU = New Vector3d(aspectRatio * imageScale, 0, 0)
                 acVecV = New Vector3d(0, imageScale, 0)
 
                 ' Get the UCS matrix used to represent orientation
@@ -625,10 +624,10 @@ Partial Public Class GEViewer
 
         ' This runs after the transaction so the zoom sees the committed image. Its window spans
         ' the insertion point plus the U width and V height.
-        Dim lzwdoc As Object = ZwSoft.ZwCAD.ApplicationServices.Application.ZcadApplication
+        Dim zcadApp As Object = ZwSoft.ZwCAD.ApplicationServices.Application.ZcadApplication
         Dim llowerLeft = New Double() {acPt3dOrg.X, acPt3dOrg.Y, 0}
         Dim lupperRight = New Double() {acPt3dOrg.X + acVecU.X, acPt3dOrg.Y + acVecV.Y, 0}
-        lzwdoc.ZoomWindow(llowerLeft, lupperRight)
+        zcadApp.ZoomWindow(llowerLeft, lupperRight)
 
 
     End Sub

@@ -34,10 +34,9 @@ Public Class GeContainer
             End If
 
             If m.Msg = WM_KEYUP Then
-                ' 85 and 78 are the virtual-key codes for U and N.
-                If CType(m.WParam, Integer) = 85 Then
+                If CType(m.WParam, Integer) = Keys.U Then
                     ge.setUp()
-                ElseIf CType(m.WParam, Integer) = 78 Then
+                ElseIf CType(m.WParam, Integer) = Keys.N Then
                     ge.setNorth()
                 End If
             End If

@@ -2,7 +2,7 @@ Imports Microsoft.Win32
 
 Module Regedit_Module
     ''' <summary>
-    ''' The string stored as sItem under key sPath of hive hKey (-2147483647 is HKEY_CURRENT_USER),
+    ''' The string stored as sItem under key sPath of hive hKey (a RegistryHive value),
     ''' or Nothing when none is stored.
     ''' </summary>
     Function GetString(ByVal hKey As Integer, ByVal sPath As String, ByVal sItem As String) As String

@@ -36,8 +36,8 @@ Public Class PlacementTests
     <Fact>
     Public Sub GoogleEarthChoicesAreKeptInTheRegistry()
         Dim item As String = "ZW_GE_UNIT_" & Guid.NewGuid().ToString("N")
-        Assert.Null(Regedit_Module.GetString(-2147483647, Utils.Utils.getConfigPath(), item))
-        Regedit_Module.SetString(-2147483647, Utils.Utils.getConfigPath(), item, "6")
-        Assert.Equal("6", Regedit_Module.GetString(-2147483647, Utils.Utils.getConfigPath(), item))
+        Assert.Null(Regedit_Module.GetString(Microsoft.Win32.RegistryHive.CurrentUser, Utils.Utils.getConfigPath(), item))
+        Regedit_Module.SetString(Microsoft.Win32.RegistryHive.CurrentUser, Utils.Utils.getConfigPath(), item, "6")
+        Assert.Equal("6", Regedit_Module.GetString(Microsoft.Win32.RegistryHive.CurrentUser, Utils.Utils.getConfigPath(), item))
     End Sub
 End Class

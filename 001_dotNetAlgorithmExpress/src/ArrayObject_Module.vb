@@ -7,7 +7,7 @@ Imports ZwSoft.ZwCAD.EditorInput
 Imports ZcApp = ZwSoft.ZwCAD.ApplicationServices.Application
 Imports ZcDb = ZwSoft.ZwCAD.DatabaseServices
 ''' <summary>
-''' Keeps the object IDs of the last array so DeleteAarryBlock can erase those copies later.
+''' Keeps the object IDs of the last array so DeleteArrayBlock can erase those copies later.
 ''' </summary>
 Module ArrayObject_Module
     ''' <summary>
@@ -26,7 +26,6 @@ Module ArrayObject_Module
     Public Sub ArrayObject(RotationAng As Double, InsertedBlockID As ObjectId, ColumnOffset As Double, RowOffset As Double, nRows As Integer, nColumns As Integer)
         Dim acDoc As Document = ZwSoft.ZwCAD.ApplicationServices.Application.DocumentManager.MdiActiveDocument()
         Dim acCurDb As ZcDb.Database = acDoc.Database
-        Dim acEd As Editor = acDoc.Editor
         Dim acBlkTblRec As ZcDb.BlockTableRecord
 
         acDBObjCollLvlsID = New ObjectIdCollection()
@@ -37,7 +36,6 @@ Module ArrayObject_Module
                 Dim SrcEntity As Entity = acTrans.GetObject(InsertedBlockID, OpenMode.ForWrite)
 
                 Dim acExtents As Extents3d = SrcEntity.Bounds.GetValueOrDefault()
-                Dim acPt3dCorner1 As Point3d = New Point3d(acExtents.MinPoint.X, acExtents.MinPoint.Y, acExtents.MinPoint.Z)
                 ' Only the direction and length of the move matter. CalPtMove measures the vector
                 ' from this point to a point polar from it, so the point itself cancels out.
                 Dim acPt2dCorner2 As Point2d = New Point2d(acExtents.MinPoint.X, acExtents.MaxPoint.Y)
@@ -60,11 +58,6 @@ Module ArrayObject_Module
                 ' Angles are in radians, so rows run a quarter turn counter-clockwise from the
                 ' column direction.
                 dNextRowAng = dNextRowAng + Half_pi
-                Dim acDBObjColCopy As New DBObjectCollection()
-                'Clone the source entity collection to form a seconde column of source objects
-                For Each acDBObjElemnt As DBObject In acEntObjCollClone
-                    acDBObjColCopy.Add(acDBObjElemnt)
-                Next
 
                 ' These clones were already moved in the first loop, so each row copy starts from
                 ' its column position. The count starts at 1 because index 0 would duplicate that
@@ -73,8 +66,6 @@ Module ArrayObject_Module
                     For i As Integer = 1 To nRows
                         'Clone the source entity
                         Dim acEntClone As Entity = acEntObject.Clone()
-                        'Add the clone source entity
-                        acDBObjColCopy.Add(acEntClone)
                         'Calculate Matrix and add to DB and place entity at column level (Left to Rigft)
                         CalPtMove(acPt2dCorner2, dNextRowAng, RowOffset, i, acEntClone, acBlkTblRec, acTrans)
                     Next
@@ -99,10 +90,9 @@ Module ArrayObject_Module
         Dim acVecBaseToFirstPoint_3d2 As Vector3d = New ZwSoft.ZwCAD.Geometry.Vector3d(acVecBaseToFirstPoint2.X, acVecBaseToFirstPoint2.Y, 0.0)
 
         acEntClone.TransformBy(Matrix3d.Displacement(acVecBaseToFirstPoint_3d2))
-        ' The recorded ID is the only link DeleteAarryBlock has to this copy.
+        ' The recorded ID is the only link DeleteArrayBlock has to this copy.
         acDBObjCollLvlsID.Add(ZcBlkTblRec.AppendEntity(acEntClone))
         ZcTrans.AddNewlyCreatedDBObject(acEntClone, True)
-        nRowsCount = nRowsCount + 1
     End Sub
 
     ''' <summary>

@@ -32,19 +32,19 @@ Module BoundaryObject_Module
     End Sub
 
     ' compute the angle 'p2p1p3
-    Private Function getAngel(pt1 As Point2d, pt2 As Point2d, pt3 As Point2d) As Double
+    Private Function getAngle(pt1 As Point2d, pt2 As Point2d, pt3 As Point2d) As Double
         ' Despite the name, this is the turn at pt2 between pt1->pt2 and pt2->pt3, folded into
         ' 0..pi/2. For (0,0), (1,0), (2,1) it is pi/4. A straight line and a full reversal both
         ' give 0.
         Dim v1 As New Vector2d(pt2.X - pt1.X, pt2.Y - pt1.Y)
         Dim v2 As New Vector2d(pt3.X - pt2.X, pt3.Y - pt2.Y)
 
-        Dim angel As Double = Math.Abs(v1.GetAngleTo(v2))
-        If angel > Math.PI / 2 Then
-            angel = Math.PI - angel
+        Dim angle As Double = Math.Abs(v1.GetAngleTo(v2))
+        If angle > Math.PI / 2 Then
+            angle = Math.PI - angle
         End If
 
-        Return angel
+        Return angle
     End Function
 
     ' convert curve to polyline
@@ -67,8 +67,8 @@ Module BoundaryObject_Module
                     ' vertices.
                     If pline.NumberOfVertices > 2 AndAlso i < sp2pline.NumberOfVertices - 1 Then
                         Dim lastPt As Point2d = pline.GetPoint2dAt(pline.NumberOfVertices - 1)
-                        Dim angel As Double = getAngel(pline.GetPoint2dAt(pline.NumberOfVertices - 2), lastPt, pt)
-                        If angel > 3 * Math.PI / 180 Then
+                        Dim angle As Double = getAngle(pline.GetPoint2dAt(pline.NumberOfVertices - 2), lastPt, pt)
+                        If angle > 3 * Math.PI / 180 Then
                             pline.AddVertexAt(pline.NumberOfVertices, pt, sp2pline.GetBulgeAt(i), 0, 0)
                         End If
                     Else

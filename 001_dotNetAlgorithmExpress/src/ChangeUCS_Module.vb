@@ -24,16 +24,12 @@ Module ChangeUCS_Module
         ' about its Z axis
         Dim xAxis, yAxis As Vector3d
         Dim a, b, c, d As Double
-        Dim v1 As Vector2d
 
 
         a = acCurDb.Ucsxdir.X
         b = acCurDb.Ucsxdir.Y
         c = acCurDb.Ucsydir.X
         d = acCurDb.Ucsydir.Y
-
-        v1 = New Vector2d(a, b)
-        Dim angRad As Double = v1.Angle
 
         origin = acCurDb.Ucsorg
 

@@ -18,7 +18,6 @@ Imports Uri = System.Uri
 Imports OpenFileDialog = System.Windows.Forms.OpenFileDialog
 Imports MessageBoxButtons = System.Windows.Forms.MessageBoxButtons
 Imports dotNetAlgorithmExpress.Utils
-Imports dotNetAlgorithmExpress.dotNetAlgorithmExpress
 
 ''' <summary>
 ''' Interaction logic for MainDlg.xaml
@@ -225,7 +224,7 @@ Partial Public Class MainDlg
 
                 Using acTrans As acDbServ.Transaction = acDb.TransactionManager.StartTransaction()
                     Dim acBlkTbl As BlockTable = acTrans.GetObject(acDb.BlockTableId, acDbServ.OpenMode.ForRead)
-                    Return ReadExistEnt_Module.getXrefBitMap(CType(acTrans.GetObject(acBlkTbl(BlockTableRecord.ModelSpace), OpenMode.ForRead), BlockTableRecord))
+                    Return ReadExistEnt_Module.getXrefBitMap(acTrans.GetObject(acBlkTbl(BlockTableRecord.ModelSpace), OpenMode.ForRead))
                 End Using
             Catch ex As Exception
                 Return New BitmapImage
@@ -360,7 +359,7 @@ Partial Public Class MainDlg
                     ' Add the image def to the image dictionary
 
                     Using acTrans As Transaction = acCurDb.TransactionManager.StartTransaction()
-                        Dim AcDmyImgDef As RasterImageDef
+                        Dim acUsedImgDef As RasterImageDef
 
                         'add new def of image
                         Dim isNewDef As Boolean = False
@@ -373,10 +372,10 @@ Partial Public Class MainDlg
                         If nDictId.IsNull Then
                             nDictId = RasterImageDef.CreateImageDictionary(acCurDb)
                         End If
-                        Dim nDict As DBDictionary = DirectCast(acTrans.GetObject(nDictId, acDbServ.OpenMode.ForRead), DBDictionary)
+                        Dim nDict As DBDictionary = acTrans.GetObject(nDictId, acDbServ.OpenMode.ForRead)
                         If nDict.Contains(imageName) Then
                             nObjId = nDict.GetAt(imageName)
-                            AcDmyImgDef = DirectCast(acTrans.GetObject(nObjId, OpenMode.ForWrite), RasterImageDef)
+                            acUsedImgDef = acTrans.GetObject(nObjId, OpenMode.ForWrite)
                         Else
                             Dim acImgDef As New RasterImageDef()
                             acImgDef.SourceFileName = tempImagePath
@@ -384,7 +383,7 @@ Partial Public Class MainDlg
                             nDict.UpgradeOpen()
                             nObjId = nDict.SetAt(imageName, acImgDef)
                             acTrans.AddNewlyCreatedDBObject(acImgDef, True)
-                            AcDmyImgDef = acImgDef
+                            acUsedImgDef = acImgDef
                             isNewDef = True
                         End If
 
@@ -395,12 +394,12 @@ Partial Public Class MainDlg
 
                         'Calcuate the vector toward the next pixel
                         If acCurDb.Measurement = MeasurementValue.English Then
-                            Orientation = New Vector3d(AcDmyImgDef.ResolutionMMPerPixel.X * rasterImageObj.ImageWidth / 25.4, 0, 0)
-                            Orientation1 = New Vector3d(0, AcDmyImgDef.ResolutionMMPerPixel.Y * rasterImageObj.ImageHeight / 25.4, 0)
+                            Orientation = New Vector3d(acUsedImgDef.ResolutionMMPerPixel.X * rasterImageObj.ImageWidth / 25.4, 0, 0)
+                            Orientation1 = New Vector3d(0, acUsedImgDef.ResolutionMMPerPixel.Y * rasterImageObj.ImageHeight / 25.4, 0)
                         Else
 
-                            Orientation = New Vector3d(AcDmyImgDef.ResolutionMMPerPixel.X * rasterImageObj.ImageWidth, 0, 0)
-                            Orientation1 = New Vector3d(0, AcDmyImgDef.ResolutionMMPerPixel.Y * rasterImageObj.ImageHeight, 0)
+                            Orientation = New Vector3d(acUsedImgDef.ResolutionMMPerPixel.X * rasterImageObj.ImageWidth, 0, 0)
+                            Orientation1 = New Vector3d(0, acUsedImgDef.ResolutionMMPerPixel.Y * rasterImageObj.ImageHeight, 0)
                         End If
 
                         imagePos = imageParam.Item(0)
@@ -428,7 +427,7 @@ Partial Public Class MainDlg
                         acTrans.AddNewlyCreatedDBObject(rasterImageObj, True)
 
                         If isNewDef Then
-                            AcDmyImgDef.Dispose()
+                            acUsedImgDef.Dispose()
                         End If
 
                         acTrans.Commit()
@@ -616,7 +615,7 @@ Partial Public Class MainDlg
         Dim ZcCurDb As Database = ZcDoc.Database
 
         'Judge there is no the same name of block in current documents
-        Dim caseType As Short = CaseCondiction(XrefName, ZcDoc, ZcCurDb, tempXrefPath)
+        Dim caseType As Short = CaseCondition(XrefName, ZcDoc, ZcCurDb, tempXrefPath)
 
         'Define the variable of the Xref ID
         Dim InsertedXrefID As ObjectId
@@ -650,7 +649,7 @@ Partial Public Class MainDlg
         InsertedEntID = Nothing
         ' The matrix from getUCSTransform for the selected file goes to the placement jig.
         If InsertedXrefID <> Nothing Then
-            '5 Insert the entity model point in to the drawing
+            'Insert the entity model point in to the drawing
             Call InsertXrefToDocument(InsertedEntID, InsertedXrefID, mtx)
 
         End If
@@ -821,8 +820,8 @@ Partial Public Class MainDlg
             End If
 
 
-            '2 Delete existing objects in the boundary that contained the other overlap insert objects
-            DeleteAarryBlock_Module.DeleteAarryBlock(hatchClipObjs)
+            'Delete existing objects in the boundary that contained the other overlap insert objects
+            DeleteArrayBlock_Module.DeleteArrayBlock(hatchClipObjs)
 
             XclipObject_Module.XclipObject(hatchClipObjs, newBoundPlineID, plEntPts, tabFlag)
 
@@ -879,13 +878,13 @@ Partial Public Class MainDlg
         Dim ZcCurDb As Database = ZcDoc.Database
 
         'Judge there is no the same name of block in current documents
-        Dim caseType As Short = CaseCondiction(blockName, ZcDoc, ZcCurDb, BlockPath)
+        Dim caseType As Short = CaseCondition(blockName, ZcDoc, ZcCurDb, BlockPath)
         Dim InsertedEntID As ObjectId
         InsertedEntID = Nothing
         'Define the variable of the model point ID
 
         If caseType = 1 Then
-            '3 Re-define or insert existed block
+            'Re-define or insert existed block
             Dim flg As Windows.Forms.DialogResult = ReDefineOrNot(blockName)
             If flg = Windows.Forms.DialogResult.Yes Then
                 InsertedEntID = DefineDWGBlock(BlockPath, blockName)
@@ -963,7 +962,7 @@ Partial Public Class MainDlg
     ''' 	2009/05/14 Add the case who is xref
     ''' 	2011/03/14 Modify according to the spec
     ''' </history>
-    Private Function CaseCondiction(ByVal EntName As String, ByVal ZcDoc As Document, ByVal ZcCurDb As Database, ByVal EntPath As String)
+    Private Function CaseCondition(ByVal EntName As String, ByVal ZcDoc As Document, ByVal ZcCurDb As Database, ByVal EntPath As String)
 
         ' Lock down the current document to prevent modification from other thread then transaction is started:
         Using docLock As DocLock = ZcDoc.LockDocument()
@@ -976,12 +975,12 @@ Partial Public Class MainDlg
                 If EntPath <> "" Then
 
                     If acBlkTbl.Has(EntName) Then
-                        Return 1 ' thearcHatch has been in the CurrentDocument
+                        Return 1 ' the arcHatch has been in the CurrentDocument
                     Else
                         Return 2 'the arcHatch has not been in the CurrentDocument
                     End If
                 Else
-                    Return 3 'Select the arcHatch by usrtMo
+                    Return 3 'Selected by the user
                 End If
             End Using
         End Using
@@ -1091,7 +1090,6 @@ Partial Public Class MainDlg
 
         Dim ZcDoc As Document = Application.DocumentManager.MdiActiveDocument
         Dim ZcCurDb As Database = ZcDoc.Database
-        Dim ZcEd As Editor = ZcDoc.Editor
 
         ' Lock down the current document: 
         Using docLock As DocLock = ZcDoc.LockDocument()
@@ -1119,7 +1117,7 @@ Partial Public Class MainDlg
 
                 Else
 
-                    plEntPts = CType(GetBoundPts_Module.GetBoundPts(boundaryPLine), Point3dCollection)
+                    plEntPts = GetBoundPts_Module.GetBoundPts(boundaryPLine)
 
                     'Erase the real boundaryPLine 
                     boundaryPLine.Erase()
@@ -1171,7 +1169,6 @@ Partial Public Class MainDlg
 
         Dim ZcDoc As Document = Application.DocumentManager.MdiActiveDocument
         Dim ZcCurDb As Database = ZcDoc.Database
-        Dim ZcEd As Editor = ZcDoc.Editor
 
         ' Lock down the current document: 
         Using docLock As DocLock = ZcDoc.LockDocument()
@@ -1179,11 +1176,11 @@ Partial Public Class MainDlg
             ' Start a transaction
             Using acTrans As Transaction = ZcCurDb.TransactionManager.StartTransaction()
 
-                ' Firstly we get the object which bound by variant objectId, set the result to BlockRefrence                       
-                Dim BlockRefrence As Entity = CType(acTrans.GetObject(InsertedBlockID, OpenMode.ForWrite), Entity)
+                ' Firstly we get the object which bound by variant objectId
+                Dim insertedEnt As Entity = acTrans.GetObject(InsertedBlockID, OpenMode.ForWrite)
                 ' The entity stays in the database, so its id remains usable for positioning and
                 ' arraying.
-                BlockRefrence.Visible = False
+                insertedEnt.Visible = False
 
                 'Save the new objects to the database 
                 acTrans.Commit()
@@ -1213,17 +1210,17 @@ Partial Public Class MainDlg
             ' Start a transaction
             Using acTrans As Transaction = acCurDb.TransactionManager.StartTransaction()
 
-                ' Firstly we get the object which bound by variant objectId, set the result to BlockRefrence                       
-                Dim BlockRefrence As Entity = DirectCast(acTrans.GetObject(InsertedBlockID, OpenMode.ForRead), Entity)
+                ' Firstly we get the object which bound by variant objectId
+                Dim insertedEnt As Entity = acTrans.GetObject(InsertedBlockID, OpenMode.ForRead)
 
 
                 ' A raster image has no insertion position, so the minimum corner of its geometric
                 ' extents serves as its base point. SetBlockPos uses the same rule, so the pair
                 ' round-trips.
-                If TypeOf BlockRefrence Is BlockReference Then
-                    Return CType(BlockRefrence, BlockReference).Position
+                If TypeOf insertedEnt Is BlockReference Then
+                    Return CType(insertedEnt, BlockReference).Position
                 Else
-                    Return CType(BlockRefrence, RasterImage).GeometricExtents.MinPoint
+                    Return CType(insertedEnt, RasterImage).GeometricExtents.MinPoint
                 End If
 
             End Using
@@ -1251,14 +1248,14 @@ Partial Public Class MainDlg
             ' Start a transaction
             Using acTrans As Transaction = acCurDb.TransactionManager.StartTransaction()
 
-                ' Firstly we get the object which bound by variant objectId, set the result to BlockRefrence                       
-                Dim BlockRefrence As Entity = DirectCast(acTrans.GetObject(InsertedBlockID, OpenMode.ForWrite), Entity)
+                ' Firstly we get the object which bound by variant objectId
+                Dim insertedEnt As Entity = acTrans.GetObject(InsertedBlockID, OpenMode.ForWrite)
 
 
-                If TypeOf BlockRefrence Is BlockReference Then
-                    CType(BlockRefrence, BlockReference).Position = pos
+                If TypeOf insertedEnt Is BlockReference Then
+                    CType(insertedEnt, BlockReference).Position = pos
                 Else
-                    Dim mRasterImage = CType(BlockRefrence, RasterImage)
+                    Dim mRasterImage = CType(insertedEnt, RasterImage)
                     ' Example: an extents minimum at (5, 5) and pos at (0, 0) give a displacement
                     ' of (-5, -5).
                     mRasterImage.TransformBy(Matrix3d.Displacement(pos - mRasterImage.GeometricExtents.MinPoint))
@@ -1294,11 +1291,11 @@ Partial Public Class MainDlg
             ' Start the transaction
             Using Trans As Transaction = ZcCurDb.TransactionManager.StartTransaction()
 
-                ' Firstly we get the object which bound by variant objectId, set the result to BlockRefrence          
-                Dim BlockRefrence As Entity = CType(Trans.GetObject(InsertedBlockID, OpenMode.ForWrite), Entity)
+                ' Firstly we get the object which bound by variant objectId
+                Dim insertedEnt As Entity = Trans.GetObject(InsertedBlockID, OpenMode.ForWrite)
 
                 ' Delete the current objects
-                BlockRefrence.Erase()
+                insertedEnt.Erase()
 
                 Trans.Commit()
 
@@ -1318,9 +1315,6 @@ Partial Public Class MainDlg
         If id.IsValid Then
             Dim ZcDoc As Document = Application.DocumentManager.MdiActiveDocument
             Dim acCurDb As Database = ZcDoc.Database
-
-            ' Get the current document editor
-            Dim acEd As Editor = ZcDoc.Editor
             ' Lock down the current document: 
             Using acLckDbDoc As DocLock = ZcDoc.LockDocument()
                 ' Start a transaction
@@ -1506,7 +1500,7 @@ Partial Public Class MainDlg
         Dim p4R As Point3d = p4.TransformBy(Matrix3d.Rotation(entRotationAng, Vector3d.ZAxis, InsertPoint))
         ' Holds only the rotated first and opposite corners, in world coordinates. ComOpara reads
         ' them as the window's lower and upper points.
-        Dim p1p2AtWC(2 - 1) As Point3d
+        Dim p1p2AtWC(1) As Point3d
         p1p2AtWC(0) = p1R
         p1p2AtWC(1) = p2R
 
@@ -1817,7 +1811,7 @@ Partial Public Class MainDlg
                 ' Only an OK status records the keyword. Any other status sets YorN to "Cancel",
                 ' erases the reference and ends the caller's loop. "No" erases it and makes the
                 ' caller ask for parameters again.
-                If pkresult.Status.ToString() = "OK" Then
+                If pkresult.Status = PromptStatus.OK Then
 
                     YorN = pkresult.StringResult
 
@@ -1915,7 +1909,7 @@ Partial Public Class MainDlg
         Dim errMessage As String
 
 
-        '3 User specift the block name  center position and relative X Y Z scale and rotation angle
+        'User specify the block name  center position and relative X Y Z scale and rotation angle
         'Check block's insertion point
 
         If Not IsNumeric(x_block_value.Text) Then

@@ -40,7 +40,7 @@ Public Class HatchChainTests
             MoveObject_Module.MoveObject(itemId, hb.MinPoint, window.MinPoint, window.MaxPoint, w, h, 0)
             ArrayObject_Module.ArrayObject(0, itemId, w, h, CInt((hb.MaxPoint.Y - hb.MinPoint.Y) / h + 2), CInt((hb.MaxPoint.X - hb.MinPoint.X) / w + 2))
             Dim kept As ObjectIdCollection = FilterObject_Module.FilterObject(boundId, pts, tabFlag)
-            DeleteAarryBlock_Module.DeleteAarryBlock(kept)
+            DeleteArrayBlock_Module.DeleteArrayBlock(kept)
             XclipObject_Module.XclipObject(kept, boundId, pts, tabFlag)
             For Each id As ObjectId In kept
                 entColl.Add(id)

@@ -126,12 +126,12 @@ Public Class ModuleRulesTests
     End Sub
 
     <Fact>
-    Public Sub DeleteAarryBlockErasesTheCopiesNotKept()
+    Public Sub DeleteArrayBlockErasesTheCopiesNotKept()
         NewDrawing()
         ArrayObject_Module.ArrayObject(0, UnitBlockAt(0, 0), 1, 1, 1, 1)
         Dim all = ArrayObject_Module.acDBObjCollLvlsID.ToList()
         Dim keep As New ObjectIdCollection From {all(1), all(2)}
-        DeleteAarryBlock_Module.DeleteAarryBlock(keep)
+        DeleteArrayBlock_Module.DeleteArrayBlock(keep)
         Assert.Equal({True, False, False, True}, all.Select(Function(i) i.IsErased).ToArray())
     End Sub
 

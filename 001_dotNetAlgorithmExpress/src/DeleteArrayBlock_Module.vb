@@ -3,14 +3,14 @@ Imports ZwSoft.ZwCAD.ApplicationServices
 Imports ZcApp = ZwSoft.ZwCAD.ApplicationServices.Application
 
 
-Module DeleteAarryBlock_Module
+Module DeleteArrayBlock_Module
 
     ''' <summary>
     ''' Erases every copy recorded by ArrayObject except the IDs in inEntID, which are kept. An
     ''' empty inEntID erases all the copies. This must run after ArrayObject, because before that
     ''' the ID collection is Nothing.
     ''' </summary>
-    Public Sub DeleteAarryBlock(inEntID As ObjectIdCollection)
+    Public Sub DeleteArrayBlock(inEntID As ObjectIdCollection)
         ' Get the current document and database
         Dim acDoc As Document = ZcApp.DocumentManager.MdiActiveDocument
         Dim acCurDb As Database = acDoc.Database
@@ -22,8 +22,7 @@ Module DeleteAarryBlock_Module
             Using acTrans As Transaction = acCurDb.TransactionManager.StartTransaction
                 Dim lLen As Integer
                 Dim bToDeleteObject As Boolean
-                For Each obj As Object In acDBObjCollLvlsID
-                    Dim acCurObjID As ObjectId = obj
+                For Each acCurObjID As ObjectId In acDBObjCollLvlsID
                     bToDeleteObject = False
                     For lLen = 0 To inEntID.Count - 1
                         If acCurObjID = inEntID(lLen) Then

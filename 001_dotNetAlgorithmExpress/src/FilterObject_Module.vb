@@ -33,17 +33,17 @@ Module FilterObject_Module
                     sfPrompt = ed.SelectCrossingPolygon(plEntPts, Filter)
                     If sfPrompt.Status = PromptStatus.OK Then
                         Dim plBound As Polyline = acTrans.GetObject(NewBoundPlineID, OpenMode.ForRead)
-                        Dim NewBoundPlineObjIDs() As ObjectId = sfPrompt.Value.GetObjectIds()
-                        For Each objID As ObjectId In NewBoundPlineObjIDs
-                            Dim HatchBoundEnt As Entity = acTrans.GetObject(objID, OpenMode.ForRead)
+                        Dim selectedObjIDs() As ObjectId = sfPrompt.Value.GetObjectIds()
+                        For Each objID As ObjectId In selectedObjIDs
+                            Dim selectedEnt As Entity = acTrans.GetObject(objID, OpenMode.ForRead)
                             ' These nested tests keep entities whose bounding box overlaps the
                             ' boundary's box. Boxes that only touch at an edge are rejected.
-                            If Not HatchBoundEnt.Bounds.Value.MinPoint.X >= plBound.Bounds.Value.MaxPoint.X Then
-                                If Not HatchBoundEnt.Bounds.Value.MinPoint.Y >= plBound.Bounds.Value.MaxPoint.Y Then
-                                    If Not HatchBoundEnt.Bounds.Value.MaxPoint.X <= plBound.Bounds.Value.MinPoint.X Then
+                            If Not selectedEnt.Bounds.Value.MinPoint.X >= plBound.Bounds.Value.MaxPoint.X Then
+                                If Not selectedEnt.Bounds.Value.MinPoint.Y >= plBound.Bounds.Value.MaxPoint.Y Then
+                                    If Not selectedEnt.Bounds.Value.MaxPoint.X <= plBound.Bounds.Value.MinPoint.X Then
                                         ' Removing the ID from the shared list means a later call
                                         ' cannot claim it again.
-                                        If Not HatchBoundEnt.Bounds.Value.MaxPoint.Y <= plBound.Bounds.Value.MinPoint.Y AndAlso acDBObjCollLvlsID.Contains(objID) Then
+                                        If Not selectedEnt.Bounds.Value.MaxPoint.Y <= plBound.Bounds.Value.MinPoint.Y AndAlso acDBObjCollLvlsID.Contains(objID) Then
                                             ObjectIDs.Add(objID)
                                             acDBObjCollLvlsID.Remove(objID)
                                         End If
@@ -57,8 +57,8 @@ Module FilterObject_Module
                         Dim plBound As Polyline = acTrans.GetObject(NewBoundPlineID, OpenMode.ForWrite)
                         plBound.Erase()
                         For Each objID As ObjectId In acDBObjCollLvlsID
-                            Dim HatchBoundEnt As Entity = acTrans.GetObject(objID, OpenMode.ForWrite)
-                            HatchBoundEnt.Erase()
+                            Dim copyEnt As Entity = acTrans.GetObject(objID, OpenMode.ForWrite)
+                            copyEnt.Erase()
                         Next
                         ed.WriteMessage(vbCrLf & Utils.FromZRX.LoadRes(310, "Did not find entities" & vbCrLf))
                     End If

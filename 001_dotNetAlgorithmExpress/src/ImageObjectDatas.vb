@@ -9,7 +9,7 @@ Public Class XrefObjectDatas
     Implements INotifyPropertyChanged
 
     Private n_Xref As String
-    Private n_fullImage As String
+    Private n_fullName As String
     Private n_bitmap As BitmapImage
     Public Property XrefName As String
         Get
@@ -22,10 +22,10 @@ Public Class XrefObjectDatas
     End Property
     Public Property FullName As String
         Get
-            Return n_fullImage
+            Return n_fullName
         End Get
         Set(value As String)
-            n_fullImage = value
+            n_fullName = value
             NotifyPropertyChanged("FullName")
         End Set
     End Property
@@ -61,7 +61,7 @@ Public Class ImageObjectDatas
     Implements INotifyPropertyChanged
 
     Private n_Image As String
-    Private n_fullImage As String
+    Private n_fullName As String
     Private n_bitmap As BitmapImage
     Public Property ImageName As String
         Get
@@ -74,10 +74,10 @@ Public Class ImageObjectDatas
     End Property
     Public Property FullName As String
         Get
-            Return n_fullImage
+            Return n_fullName
         End Get
         Set(value As String)
-            n_fullImage = value
+            n_fullName = value
             NotifyPropertyChanged("FullName")
         End Set
     End Property

@@ -581,14 +581,14 @@ Partial Public Class MainDlg
             End If
 
             If image_angle_onScreen.IsChecked = True Then
-                Dim ang1 As PromptAngleOptions = New PromptAngleOptions(vbCrLf + FromZRX.LoadRes(324, "Rotation angle for image:"))
+                Dim PaoRot As PromptAngleOptions = New PromptAngleOptions(vbCrLf + FromZRX.LoadRes(324, "Rotation angle for image:"))
 
-                ang1.DefaultValue = 0
-                Dim res_3 As PromptDoubleResult = ZcEd.GetAngle(ang1)
-                If res_3.Status <> PromptStatus.OK Then
+                PaoRot.DefaultValue = 0
+                Dim pdrRot As PromptDoubleResult = ZcEd.GetAngle(PaoRot)
+                If pdrRot.Status <> PromptStatus.OK Then
                     Exit Sub
                 End If
-                rotation = res_3.Value
+                rotation = pdrRot.Value
             End If
 
             imageParam.Add(ipt)
